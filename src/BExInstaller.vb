@@ -32,9 +32,9 @@ Module BExInstaller
 
         Try
             'for now we believe the user and process every single argument to /verbose mode
-            If lCMDArg.Contains("/VERBOSE") Then
+            If lCMDArg.Contains("/VERBOSE") OrElse lCMDArg = "/HELP" Then
                 ' The console listener is added before any trace call, so the version and argument
-                ' lines also reach the console.
+                ' lines also reach the console. /HELP alone adds it too, so the help text is shown.
                 verbose()
                 'Remove this keyword from the cmd argument, so that each following section does not need to cope with it
                 lCMDArg = lCMDArg.Replace("/VERBOSE", "")
@@ -66,9 +66,10 @@ Module BExInstaller
                     Install()
             End Select
         Catch ex As Exception
-            ' Any exception ends the remaining steps of the chosen action. It is only traced, so
-            ' nothing is reported beyond the trace.
+            ' Any exception ends the remaining steps of the chosen action. It is traced, and the
+            ' exit code 1 tells callers that the action failed.
             Trace.WriteLine(ex.ToString & "" & vbCr & "" & ex.Message & "" & vbCr & "" & ex.StackTrace)
+            Environment.ExitCode = 1
         End Try
 
     End Sub
@@ -109,12 +110,13 @@ Module BExInstaller
         Dim lKey As RegistryKey
         lKey = Registry.ClassesRoot.OpenSubKey(iKeyName, True)
         If (lKey Is Nothing) Then
-            ' CreateSubKey's result is not used, so the key is reopened writable. Exceptions are
+            ' CreateSubKey's key is closed at once, and the key is reopened writable. Exceptions are
             ' not caught here and reach the handler in Main.
-            Registry.ClassesRoot.CreateSubKey(iKeyName)
+            Registry.ClassesRoot.CreateSubKey(iKeyName).Close()
             lKey = Registry.ClassesRoot.OpenSubKey(iKeyName, True)
         End If
         lKey.SetValue(iSubKeyName, iSubKeyValue)
+        lKey.Close()
     End Sub
 
     ''' <summary>
@@ -238,7 +240,8 @@ Module BExInstaller
                         Trace.WriteLine(objSubKey.Name & ";" & objValueName & ";" & lValue)
                     End If
                 Next
-                ListKey(iRegKey.OpenSubKey(objSubKeyName, False))
+                ListKey(objSubKey)
+                objSubKey.Close()
             Next objSubKeyName
         Catch Ex As Exception
             'permissions required for this can be fairly high!
@@ -272,9 +275,15 @@ Module BExInstaller
 
         ' iterate through subkeys
         For Each objSubKeyName As String In iRegKey.GetSubKeyNames
-            ' Names are read again after the deletions. An exception while opening a subkey is not
-            ' caught here and ends the whole cleanup in Main's handler.
-            CleanupKey(iRegKey.OpenSubKey(objSubKeyName, True))
+            ' Names are read again after the deletions. A subkey that is gone is skipped, one that
+            ' can't be opened is skipped with a trace, and the others are still cleaned up.
+            Try
+                Using lSubKey As RegistryKey = iRegKey.OpenSubKey(objSubKeyName, True)
+                    If lSubKey IsNot Nothing Then CleanupKey(lSubKey)
+                End Using
+            Catch ex As Exception
+                Trace.WriteLine(ex.ToString() & "" & vbCr & "" & ex.StackTrace)
+            End Try
         Next objSubKeyName
 
         For Each objValueName As String In iRegKey.GetValueNames

@@ -33,16 +33,21 @@ Namespace Global.com.sap.bi.et
         Public Sub Install()
             Using lKey As RegistryKey = Registry.ClassesRoot.CreateSubKey(ProgId)
                 lKey.SetValue("", mComClass.FullName)
-                lKey.CreateSubKey("CLSID").SetValue("", Clsid)
+                Using lClsid As RegistryKey = lKey.CreateSubKey("CLSID")
+                    lClsid.SetValue("", Clsid)
+                End Using
             End Using
             Using lKey As RegistryKey = Registry.ClassesRoot.CreateSubKey("CLSID\" & Clsid)
                 lKey.SetValue("", mComClass.FullName)
-                Dim lServer As RegistryKey = lKey.CreateSubKey("InprocServer32")
-                lServer.SetValue("", "mscoree.dll")
-                lServer.SetValue("Class", mComClass.FullName)
-                lServer.SetValue("Assembly", mComClass.Assembly.FullName)
-                lServer.SetValue("CodeBase", mComClass.Assembly.CodeBase)
-                lKey.CreateSubKey("ProgId").SetValue("", ProgId)
+                Using lServer As RegistryKey = lKey.CreateSubKey("InprocServer32")
+                    lServer.SetValue("", "mscoree.dll")
+                    lServer.SetValue("Class", mComClass.FullName)
+                    lServer.SetValue("Assembly", mComClass.Assembly.FullName)
+                    lServer.SetValue("CodeBase", mComClass.Assembly.CodeBase)
+                End Using
+                Using lProgId As RegistryKey = lKey.CreateSubKey("ProgId")
+                    lProgId.SetValue("", ProgId)
+                End Using
             End Using
         End Sub
 

@@ -81,7 +81,7 @@ Public Class BExInstallerTests
     <Fact>
     Public Sub ArgumentsInAnyCaseAndVerboseAnywherePickTheSameJob()
         Assert.Contains("Arguments: /HELP" & vbLf & " /UNINSTALL", Run("/hElP", "/Verbose"))
-        Assert.Equal("", Run("/help"))
+        Assert.Equal("", Run("/check"))
     End Sub
 
     <Fact>
@@ -101,6 +101,8 @@ Public Class BExInstallerTests
     <Fact>
     Public Sub CleanupDeletesWhatListShowsButNotTheSuffix()
         Run()
+        ' A subkey that can't be opened (Mono opens keys by their lower-case name) is skipped.
+        Directory.CreateDirectory(Path.Combine(mRegistry, "ClassesRoot", "clsid", "{05efc337-0a11-4580-ab84-b0644889750d}", "Unopenable"))
         Dim lOutput As String = Run("/verbose", "/cleanup")
         Assert.Matches("Deleting: HKEY_CLASSES_ROOT\\clsid\\\{[^}]+\}\\inprocserver32/Class", lOutput)
         Assert.Contains("Deleting: HKEY_CLASSES_ROOT/com.sap.bi.et.analyzer.addin.bexconnect", lOutput)
