@@ -41,7 +41,7 @@ Module BExInstaller
             End If
 
             ' Only the fourth part of the file version is printed.
-            Trace.WriteLine("This is BExInstaller Version: " & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FilePrivatePart.ToString)
+            Trace.WriteLine("This is BExInstaller Version: " & FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FilePrivatePart.ToString)
             Trace.WriteLine("Arguments: " & lCMDArg)
 
             ' The whole joined string must equal one keyword. No arguments, an unknown one, or two
@@ -68,7 +68,7 @@ Module BExInstaller
         Catch ex As Exception
             ' Any exception ends the remaining steps of the chosen action. It is traced, and the
             ' exit code 1 tells callers that the action failed.
-            Trace.WriteLine(ex.ToString & "" & vbCr & "" & ex.Message & "" & vbCr & "" & ex.StackTrace)
+            Trace.WriteLine(ex.ToString & vbCr & ex.Message & vbCr & ex.StackTrace)
             Environment.ExitCode = 1
         End Try
 
@@ -95,7 +95,7 @@ Module BExInstaller
         Catch objUAE As UnauthorizedAccessException
             Trace.WriteLine("BExConnect.RegistrySet: " & objUAE.Message)
         Catch e As Exception
-            Trace.WriteLine(e.ToString & "" & vbCr & "" & e.Message & "" & vbCr & "" & e.StackTrace)
+            Trace.WriteLine(e.ToString & vbCr & e.Message & vbCr & e.StackTrace)
         End Try
         Return ""
     End Function
@@ -134,7 +134,7 @@ Module BExInstaller
         RegistrySet(BEX_AUTO_FILE, "", BEX_DESCRIPTION)
         ' This gives a quoted path plus the file argument, e.g. "...\BExAnalyzer.exe" %1, so paths
         ' with spaces still open.
-        RegistrySet(BEX_AUTO_FILE & "\shell\open\command", "", """" & lPath & """" & " %1")
+        RegistrySet(BEX_AUTO_FILE & "\shell\open\command", "", """" & lPath & """ %1")
         ' Index 0 is the first icon in the analyzer executable.
         RegistrySet(BEX_AUTO_FILE & "\DefaultIcon", "", """" & lPath & """,0")
 
@@ -246,7 +246,7 @@ Module BExInstaller
         Catch Ex As Exception
             'permissions required for this can be fairly high!
             'just exit this level of the regkey
-            Trace.WriteLine(Ex.ToString & "" & vbCr & "" & Ex.StackTrace)
+            Trace.WriteLine(Ex.ToString & vbCr & Ex.StackTrace)
         End Try
     End Sub
 
@@ -268,7 +268,7 @@ Module BExInstaller
                     Trace.WriteLine("Deleting: " & iRegKey.Name & "/" & objSubKeyName)
                     iRegKey.DeleteSubKeyTree(objSubKeyName)
                 Catch ex As Exception
-                    Trace.WriteLine(ex.ToString() & "" & vbCr & "" & ex.StackTrace)
+                    Trace.WriteLine(ex.ToString() & vbCr & ex.StackTrace)
                 End Try
             End If
         Next objSubKeyName
@@ -282,7 +282,7 @@ Module BExInstaller
                     If lSubKey IsNot Nothing Then CleanupKey(lSubKey)
                 End Using
             Catch ex As Exception
-                Trace.WriteLine(ex.ToString() & "" & vbCr & "" & ex.StackTrace)
+                Trace.WriteLine(ex.ToString() & vbCr & ex.StackTrace)
             End Try
         Next objSubKeyName
 
@@ -294,14 +294,14 @@ Module BExInstaller
                     Trace.WriteLine("Deleting: " & iRegKey.Name & "/" & objValueName)
                     iRegKey.DeleteValue(objValueName, False)
                 Catch ex As Exception
-                    Trace.WriteLine(ex.ToString() & "" & vbCr & "" & ex.StackTrace)
+                    Trace.WriteLine(ex.ToString() & vbCr & ex.StackTrace)
                 End Try
             ElseIf iRegKey.GetValue(objValueName, False) IsNot Nothing AndAlso iRegKey.GetValue(objValueName, False).ToString.Contains(BEX_RegSuffix) Then
                 Trace.WriteLine("Deleting: " & iRegKey.Name & "/" & objValueName)
                 Try
                     iRegKey.DeleteValue(objValueName)
                 Catch ex As Exception
-                    Trace.WriteLine(ex.ToString() & "" & vbCr & "" & ex.StackTrace)
+                    Trace.WriteLine(ex.ToString() & vbCr & ex.StackTrace)
                 End Try
             End If
         Next objValueName
